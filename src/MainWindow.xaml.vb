@@ -292,7 +292,9 @@ Class MainWindow
                     ergebins = True
                 End If
             End If
+            service.Dispose()
         Next
+        ServiceController2.Dispose()
         Dienst_pruefen = ergebins
     End Function
 

@@ -14,7 +14,7 @@ Public Class ServiceControl
 
     ''' <summary>
     ''' T starts disabled. Window_Initialized enables it, and from then on T_Tick re-reads the
-    ''' status every second.
+    ''' status every second until Window_Closed stops it.
     ''' </summary>
     Private WithEvents T As New System.Windows.Threading.DispatcherTimer With {.Interval = New TimeSpan(0, 0, 1), .IsEnabled = False}
     Private Sub BT_Close_Click(sender As Object, e As RoutedEventArgs) Handles BT_Close.Click
@@ -37,7 +37,9 @@ Public Class ServiceControl
                     result = True
                 End If
             End If
+            service.Dispose()
         Next
+        sc.Dispose()
         Return result
     End Function
     Public Function Dienst_existiert(ByVal Dienstname As String) As Boolean
@@ -53,6 +55,7 @@ Public Class ServiceControl
     End Function
 
     Private Sub Window_Closed(sender As Object, e As EventArgs)
+        T.Stop()
 
     End Sub
 
@@ -98,9 +101,9 @@ Public Class ServiceControl
             sc.Stop()
             Status_ausgabe()
             ' Processes pending dispatcher work so the label change is drawn before the thread
-            ' sleeps.
+            ' waits for the service to stop.
             DoEvents()
-            Thread.Sleep(1000)
+            sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
             sc.Start()
         Else
             If Dienst_existiert(Dienstname) = True Then

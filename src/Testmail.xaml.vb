@@ -42,14 +42,14 @@ Public Class Testmail
                 mail.port = CInt(port)
                 mail.ssl = ssl
                 mail.tls = tls
-                mail.SMTP_Mail_Send(Subject, Body, "")
+                ret = mail.SMTP_Mail_Send(Subject, Body, "")
             Else
                 MsgBox("Please check the E-Mail address!")
             End If
         Else
             MsgBox("Please check the E-Mail address!")
         End If
-        If db_update = 5 Then db.Mail_Send_Date_Update(Update_ID, Date.Now)
+        If db_update = 5 And ret = True Then db.Mail_Send_Date_Update(Update_ID, Date.Now)
     End Sub
 
     Private Sub TXB_Mail_GotFocus(sender As Object, e As RoutedEventArgs) Handles TXB_Mail.GotFocus
