@@ -8,7 +8,7 @@ Imports System.ServiceProcess
 Class MainWindow
     Public test As String
     Public Sortierung_Start, Sortierung_End, Sortierung_Mail As Integer
-    Dim status_smtp_server As Boolean = False, status_sc As Boolean = False, status_receints As Boolean = False, status_mc As Boolean = False
+    Dim status_smtp_server As Boolean = False, status_sc As Boolean = False, status_recipients As Boolean = False, status_mc As Boolean = False
 
     'Aktualisierung timer
     WithEvents T As New System.Windows.Threading.DispatcherTimer With {.Interval = New TimeSpan(0, 0, 2), .IsEnabled = False}
@@ -139,7 +139,7 @@ Class MainWindow
 
             ' End records fill the row opened last. An end record read before any start record
             ' writes into row 0, which is never copied to the grid.
-            If BackuID_Pruefen_Relevant(DB.Daten(i, 3)) = True Then
+            If BackupID_Pruefen_Relevant(DB.Daten(i, 3)) = True Then
                 'Ende Backup
                 DT_Temp(counter, 5) = DB.Daten(i, 4)
                 DT_Temp(counter, 6) = DB.Daten(i, 0)
@@ -281,25 +281,25 @@ Class MainWindow
     End Sub
 
     Function Dienst_pruefen(Dienstname As String) As Boolean
-        Dim ergebins As Boolean = False
-        Dim ServiceController2 As New System.ServiceProcess.ServiceController(Dienstname)
+        Dim ergebnis As Boolean = False
+        Dim sc As New System.ServiceProcess.ServiceController(Dienstname)
         ' Status is read only when the name is found among installed services, since reading it
         ' for a missing service throws. Not installed and not running both give False.
         Dim serviceControllers As ServiceProcess.ServiceController() = ServiceController.GetServices()
         For Each service As ServiceProcess.ServiceController In serviceControllers
             If service.ServiceName = Dienstname Then
-                If ServiceController2.Status = ServiceControllerStatus.Running Then
-                    ergebins = True
+                If sc.Status = ServiceControllerStatus.Running Then
+                    ergebnis = True
                 End If
             End If
             service.Dispose()
         Next
-        ServiceController2.Dispose()
-        Dienst_pruefen = ergebins
+        sc.Dispose()
+        Dienst_pruefen = ergebnis
     End Function
 
     'BackupID prüfen
-    Function BackuID_Pruefen_Relevant(BackupID As Integer) As Boolean
+    Function BackupID_Pruefen_Relevant(BackupID As Integer) As Boolean
         Dim ergebnis As Boolean = False
         Select Case BackupID
             Case 4
@@ -355,7 +355,7 @@ Class MainWindow
             Case Else
                 ergebnis = False
         End Select
-        BackuID_Pruefen_Relevant = ergebnis
+        BackupID_Pruefen_Relevant = ergebnis
     End Function
 
     'BackupID prüfen
@@ -401,15 +401,15 @@ Class MainWindow
 
     Private Sub DGV_Backups_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs) Handles DGV_Backups.MouseDoubleClick
         If DGV_Backups.SelectedIndex >= 0 Then
-            Dim do1 = DGV_Backups.Items.Item(DGV_Backups.SelectedIndex)
+            Dim row = DGV_Backups.Items.Item(DGV_Backups.SelectedIndex)
             Dim Details As New Details
             ' Indexes follow the Data columns: 1 start, 2 status, 3 end, 5 message, 6 ID.
-            Details.TB_Details.Text = do1(5)
-            Details.TB_Start.Text = do1(1)
-            Details.TB_End.Text = do1(3)
-            Details.TB_Status.Text = do1(2)
+            Details.TB_Details.Text = row(5)
+            Details.TB_Start.Text = row(1)
+            Details.TB_End.Text = row(3)
+            Details.TB_Status.Text = row(2)
             Details.Update_ID = 999999
-            Details.Update_ID = do1(6)
+            Details.Update_ID = row(6)
             Details.ShowDialog()
         End If
     End Sub
