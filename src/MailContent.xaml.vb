@@ -63,8 +63,7 @@ Public Class MailContent
 
         table.Rows.Add(row7)
 
-        Dim dw = table.DefaultView
-        parameter.DGV_Parameters.ItemsSource = dw
+        parameter.DGV_Parameters.ItemsSource = table.DefaultView
 
         parameter.ShowDialog()
 

@@ -179,7 +179,6 @@ Class MainWindow
         Dim k As Integer = 0
         Dim DT_Daten(counter, 6) As String
         Dim count = 0
-        Dim neu_sort As Date = DateTime.Now
         Dim vergleich As String = ""
         'Daten umsortieren [1,2] mit (2,0)
         '</https://www.youtube.com/watch?v=YEIR53G-279>
@@ -252,11 +251,7 @@ Class MainWindow
             Dim rowData(Data.GetUpperBound(1)) As String
             Dim SpaltenWiederholer As Integer
             For SpaltenWiederholer = 0 To Data.GetUpperBound(1)
-                If SpaltenWiederholer = 1 Or SpaltenWiederholer = 3 Then
-                    rowData(SpaltenWiederholer) = Data(Wiederholer, SpaltenWiederholer)
-                Else
-                    rowData(SpaltenWiederholer) = Data(Wiederholer, SpaltenWiederholer)
-                End If
+                rowData(SpaltenWiederholer) = Data(Wiederholer, SpaltenWiederholer)
             Next
             rows.Add(rowData)
         Next

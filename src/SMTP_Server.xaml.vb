@@ -44,14 +44,13 @@ Public Class SMTP_Server
 
     Private Sub BT_Save_Click(sender As Object, e As RoutedEventArgs) Handles BT_Save.Click
         Dim db As New CL_DB
-        Dim tls As Integer = CB_TLS.SelectedIndex
         db.smtp_server = TXB_SMTPServer.Text
         db.smtp_user = TXB_Username.Text
         db.smtp_password = TXB_Password.Text
         db.from_name = TXB_FromName.Text
         db.from_mail = TXB_FromMail.Text
         db.smtp_id = SMTP_ID ' Is needed for Server ID!
-        db.tls = tls
+        db.tls = CB_TLS.SelectedIndex
         If Not TXB_Port.Text = "" Then
             db.port = TXB_Port.Text
         Else

@@ -44,7 +44,6 @@ Public Class ServiceControl
     End Function
     Public Function Dienst_existiert(ByVal Dienstname As String) As Boolean
         Dim result As Boolean = False
-        Dim sc As New ServiceProcess.ServiceController(Dienstname)
         Dim services() As ServiceProcess.ServiceController = ServiceController.GetServices
         For Each service In services
             If service.ServiceName = Dienstname Then
